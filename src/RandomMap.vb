@@ -2,10 +2,10 @@ Namespace RMSEdit
 Public Class RandomMap
 
     ''' <summary>
-    ''' Used only by MKI to copy the bytes of a Short or Integer into a string.
+    ''' The native script codec that Script.cs imports; it works on the array in place.
     ''' </summary>
-    Private Declare Sub CopyMemoryMKS Lib "Kernel32" Alias "RtlMoveMemory" (ByVal hDest As String, ByRef hSource As Short, ByVal iBytes As Integer)
-    Private Declare Sub CopyMemoryMKI Lib "Kernel32" Alias "RtlMoveMemory" (ByVal hDest As String, ByRef hSource As Integer, ByVal iBytes As Integer)
+    Private Declare Sub DecodeRMS Lib "PopulousRMG.dll" (ByVal rms() As Byte)
+    Private Declare Function IsRMSEncoded Lib "PopulousRMG.dll" (ByVal rms() As Byte) As Boolean
     ''' <summary>
     ''' Marks cells traced for the island being built. Fillmap turns every marked cell into the real
     ''' height afterwards, so no finished cell may hold 65535 when Island runs. It is also the
@@ -58,8 +58,16 @@ Public Class RandomMap
     Dim Parm(12, 1) As String
     Dim CurrentProgress, CountRS As Integer
 
+    ''' <summary>
+    ''' The compiled script that Generate reads: 100 records of 61 bytes, encoded or not.
+    ''' </summary>
+    Public Property RmsBuffer As Byte()
+    Dim ErrorLabel As New Label
+
     Public Sub New()
         HasProgress = False
+        Progress = New ProgressBar
+        Statistics = New TextBox
     End Sub
     ''' <summary>
     ''' GenerateMap resets Progress.Maximum to 0 and rebuilds it, so this 200 only lasts until the
@@ -155,6 +163,61 @@ Public Class RandomMap
         End Try
 
     End Function
+    ''' <summary>
+    ''' Generates a map from RmsBuffer, without statistics. Returns True on success.
+    ''' </summary>
+    Public Function Generate(ByVal players As Integer, ByVal seed As Integer) As Boolean
+        Dim rms As New RMS.RandomMapScript
+        Dim i, j As Integer
+        If RmsBuffer IsNot Nothing Then
+            ' A copy, since the caller's buffer stays encoded.
+            Dim buffer() As Byte = RmsBuffer.Clone()
+            If IsRMSEncoded(buffer) Then DecodeRMS(buffer)
+            For i = 0 To 99
+                rms.Commands(i).CommandType = buffer(i * 61)
+                For j = 0 To 14
+                    rms.Commands(i).FromParameters(j) = BitConverter.ToInt16(buffer, i * 61 + 1 + j * 2)
+                    rms.Commands(i).ToParameters(j) = BitConverter.ToInt16(buffer, i * 61 + 31 + j * 2)
+                Next
+            Next
+        End If
+        Return Not GenerateMap(Nothing, Nothing, rms, players, seed, ErrorLabel, False)
+    End Function
+    Public Function GetGenerationErrors() As String()
+        If ErrorLabel.Text = "" Then Return New String() {}
+        Return New String() {ErrorLabel.Text}
+    End Function
+    ''' <summary>
+    ''' The map as the bytes that Chr made of its chars: 192137 of them.
+    ''' </summary>
+    Public ReadOnly Property DatBuffer() As Byte()
+        Get
+            Return ToBytes(map)
+        End Get
+    End Property
+    ''' <summary>
+    ''' Writes the map to Filename and its header to the same name with the extension .hdr.
+    ''' </summary>
+    Public Sub SaveMap(ByVal Filename As String)
+        System.IO.File.WriteAllBytes(Filename, DatBuffer)
+        System.IO.File.WriteAllBytes(Filename.Remove(Filename.Length - 4, 4) & ".hdr", ToBytes(header))
+    End Sub
+    Private Function ToBytes(ByVal text As String) As Byte()
+        Dim bytes(text.Length - 1) As Byte
+        For i = 0 To text.Length - 1
+            bytes(i) = Asc(text(i))
+        Next
+        Return bytes
+    End Function
+    Public Class MapStats
+        Private ReadOnly StatsText As String
+        Public Sub New(ByVal StatsText As String)
+            Me.StatsText = StatsText
+        End Sub
+        Public Overrides Function ToString() As String
+            Return StatsText
+        End Function
+    End Class
     ''' <summary>
     ''' Always reads exactly 100 commands. A type of 0 or above 11 does nothing.
     ''' </summary>
@@ -1033,7 +1096,7 @@ Tryagain:
     ''' count), then counts and sorts the islands. The merge pass rescans the whole grid for every
     ''' land cell.
     ''' </summary>
-    Private Sub CalcStats()
+    Public Function CalcStats() As MapStats
         Dim maxland As Integer
         Dim ArrayI(8) As Integer
         Dim FinishedCheck As Boolean
@@ -1152,8 +1215,8 @@ SkipNewIsland:
         StatsText &= "Trees : " & NoofTrees & vbNewLine
         StatsText &= "Heads : " & NoofHeads & vbNewLine
         StatsText &= "Players : " & Players & vbNewLine
-
-    End Sub
+        Return New MapStats(StatsText)
+    End Function
     ''' <summary>
     ''' Advances only while the result stays below Maximum, so the bar stops one step short and
     ''' never goes past the limit.
@@ -1185,16 +1248,12 @@ SkipNewIsland:
     ''' Callers choose the width with CShort.
     ''' </summary>
     Public Function MKI(ByVal value As Short) As String
-        Dim s As String
-        s = Space(2)
-        CopyMemoryMKS(s, value, 2)
-        Return s
+        Dim b() As Byte = BitConverter.GetBytes(value)
+        Return Chr(b(0)) & Chr(b(1))
     End Function
     Public Function MKI(ByVal value As Integer) As String
-        Dim s As String
-        s = Space(4)
-        CopyMemoryMKI(s, value, 4)
-        Return s
+        Dim b() As Byte = BitConverter.GetBytes(value)
+        Return Chr(b(0)) & Chr(b(1)) & Chr(b(2)) & Chr(b(3))
     End Function
 End Class
 End Namespace

@@ -177,8 +177,8 @@ namespace RMSEdit
                 // still checked.
                 ParseLine(bw, i + 1, lines[i]);
 
-                //Adds error if maximum commands reached
-                if(CommandCount == 100)
+                //Adds error if maximum commands exceeded
+                if(CommandCount > 100)
                 {
                     AddCompileError(String.Format("Line: {0} Over 100 commands", i + 1));
                 }
@@ -478,13 +478,14 @@ namespace RMSEdit
                         us2[k] = br.ReadUInt16();
                     }
 
-                    // Equal low and high values print as a single value. God prints ON when the
-                    // value is non-zero and OFF when it is zero. Unequal values print as
-                    // RND(low-high), except Spells and Huts.
+                    // Spells and Huts always print their 32-bit value, 0x and eight hex digits.
+                    // Otherwise equal low and high values print as a single value. God prints ON
+                    // when the value is non-zero and OFF when it is zero. Unequal values print as
+                    // RND(low-high).
                     for (int x = 0; x < CommandArguments[b1]; x++)
                     {
                         //Checks if numbers are different
-                        if (us1[x] == us2[x])
+                        if (us1[x] == us2[x] && b1 != 9 && b1 != 10)
                         {
                             if (b1 == 11)
                             {

@@ -86,6 +86,28 @@ Public Class frmPreview
         End If
     End Sub
 
+    ''' <summary>
+    ''' Draws the land block of a map string: 128 x 128 heights, two chars each, low byte first,
+    ''' rows stored from y = 127 down to y = 0, as squares of Scale pixels, y = 0 at the top.
+    ''' </summary>
+    Public Sub DisplayMap(ByVal g As Graphics, ByVal Scale As Integer, ByVal dat As String)
+        Dim x, y, height As Integer
+        Dim colour As Color
+        For y = 0 To 127
+            For x = 0 To 127
+                height = Asc(dat((127 - y) * 256 + x * 2)) + Asc(dat((127 - y) * 256 + x * 2 + 1)) * 256
+                If height = 0 Then
+                    colour = Color.FromArgb(135, 155, 226)
+                Else
+                    colour = Color.FromArgb(Math.Min(255, 90 + height \ 4), Math.Min(255, 60 + height \ 4), 30)
+                End If
+                Using brush As New SolidBrush(colour)
+                    g.FillRectangle(brush, x * Scale, y * Scale, Scale, Scale)
+                End Using
+            Next
+        Next
+    End Sub
+
     Private Sub btnSaveMap_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSaveMap.Click
         Dim fdSave As New SaveFileDialog
         Dim szFilename As String

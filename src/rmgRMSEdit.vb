@@ -23,6 +23,15 @@ Module rmgRMSEdit
 
     Private ScriptError As String
 
+    ''' <summary>
+    ''' The open main window, late-bound: it is MainForm, whose lblError is its compile status label.
+    ''' </summary>
+    Private ReadOnly Property frmMain() As Object
+        Get
+            Return Application.OpenForms("MainForm")
+        End Get
+    End Property
+
     Public Function DecompileRMS(ByVal Filename As String, ByRef Script As String) As Boolean
         Dim rms As New RandomMapScript
         ' Script is only set when the file loads; on failure it keeps the caller's text.
