@@ -231,7 +231,8 @@ namespace RMSEdit
 				}
 			}
 			
-			// On a match, Find selects it; focusing the box makes the selection visible.
+			// On a match, SelectMatch selects it; focusing the box makes the selection visible.
+			SelectMatch(txtBox, intReturn, FindText.Length);
 			if(intReturn > 0) 
 			{
 				txtBox.Focus();
@@ -258,26 +259,26 @@ namespace RMSEdit
 				{
 					if(WholeWord) 
 					{
-						txtBox.Find(FindText, RichTextBoxFinds.WholeWord | RichTextBoxFinds.MatchCase);
+						SelectMatch(txtBox, txtBox.Find(FindText, RichTextBoxFinds.WholeWord | RichTextBoxFinds.MatchCase), FindText.Length);
 					} 
 					else 
 					{
-						txtBox.Find(FindText, RichTextBoxFinds.MatchCase);
+						SelectMatch(txtBox, txtBox.Find(FindText, RichTextBoxFinds.MatchCase), FindText.Length);
 					}
 				} 
 				else 
 				{
 					if(WholeWord) 
 					{
-						txtBox.Find(FindText, RichTextBoxFinds.WholeWord);
+						SelectMatch(txtBox, txtBox.Find(FindText, RichTextBoxFinds.WholeWord), FindText.Length);
 					} 
 					else 
 					{
-						txtBox.Find(FindText);
+						SelectMatch(txtBox, txtBox.Find(FindText), FindText.Length);
 					}
 				}
 				
-				// The match selected by Find is overwritten with the replacement.
+				// The match selected by SelectMatch is overwritten with the replacement.
 				if(txtBox.SelectionLength > 0) 
 				{
 					txtBox.SelectedText = ReplaceText;
@@ -298,23 +299,23 @@ namespace RMSEdit
 					{
 						if(WholeWord) 
 						{
-							txtBox.Find(FindText, RichTextBoxFinds.WholeWord | 
-								RichTextBoxFinds.MatchCase);
+							SelectMatch(txtBox, txtBox.Find(FindText, RichTextBoxFinds.WholeWord | 
+								RichTextBoxFinds.MatchCase), FindText.Length);
 						} 
 						else 
 						{
-							txtBox.Find(FindText, RichTextBoxFinds.MatchCase);
+							SelectMatch(txtBox, txtBox.Find(FindText, RichTextBoxFinds.MatchCase), FindText.Length);
 						}
 					} 
 					else 
 					{
 						if(WholeWord) 
 						{
-							txtBox.Find(FindText, RichTextBoxFinds.WholeWord);
+							SelectMatch(txtBox, txtBox.Find(FindText, RichTextBoxFinds.WholeWord), FindText.Length);
 						} 
 						else 
 						{
-							txtBox.Find(FindText);
+							SelectMatch(txtBox, txtBox.Find(FindText), FindText.Length);
 						}
 					}
 					
@@ -331,6 +332,18 @@ namespace RMSEdit
 						Find = txtBox.TextLength + 1;
 					}
 				}
+			}
+		}
+
+		/// <summary>
+		/// Selects the match at index, as .NET's RichTextBox.Find does and Mono's doesn't. A search
+		/// that found nothing (-1) leaves the selection as it is.
+		/// </summary>
+		private static void SelectMatch(RichTextBox txtBox, int index, int length)
+		{
+			if (index >= 0)
+			{
+				txtBox.Select(index, length);
 			}
 		}
 
