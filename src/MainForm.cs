@@ -218,7 +218,7 @@ namespace RMSEdit
 			// syntaxTip
 			// 
 			this.syntaxTip.Name = "syntaxTip";
-			this.syntaxTip.Size = new System.Drawing.Size(560, 60);
+			this.syntaxTip.Size = new System.Drawing.Size(640, 60);
 			// 
 			// lblError
 			// 
@@ -230,7 +230,7 @@ namespace RMSEdit
 			// 
 			// MainForm
 			// 
-			this.ClientSize = new System.Drawing.Size(640, 480);
+			this.ClientSize = new System.Drawing.Size(800, 560);
 			this.Controls.Add(this.syntaxTip);
 			this.Controls.Add(this.txtScript);
 			this.Controls.Add(this.lblError);
