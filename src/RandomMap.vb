@@ -68,6 +68,9 @@ Public Class RandomMap
         HasProgress = False
         Progress = New ProgressBar
         Statistics = New TextBox
+        ' Zero-filled until the first generation, so a map saved before it is all water.
+        map = New String(Chr(0), 192137)
+        header = New String(Chr(0), 616)
     End Sub
     ''' <summary>
     ''' GenerateMap resets Progress.Maximum to 0 and rebuilds it, so this 200 only lasts until the

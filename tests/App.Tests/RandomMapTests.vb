@@ -89,5 +89,14 @@ Namespace RMSEdit
             Assert.Equal(New Byte() {&HFF, &HFF, &H3F, 0, 5, 0, 0, 0}, hdr.Take(8).ToArray())
             Assert.Equal(2, hdr(88))
         End Sub
+
+        <Fact>
+        Public Sub SaveMapBeforeAnyGenerationWritesABlankMap()
+            Dim rm As New RandomMap
+            rm.SaveMap(IO.Path.Combine(Dir, "map.dat"))
+
+            Assert.Equal(New Byte(192136) {}, IO.File.ReadAllBytes(IO.Path.Combine(Dir, "map.dat")))
+            Assert.Equal(616, IO.File.ReadAllBytes(IO.Path.Combine(Dir, "map.hdr")).Length)
+        End Sub
     End Class
 End Namespace
