@@ -206,14 +206,14 @@ namespace RMSEdit
 			{
 				if(WholeWord) 
 				{
-					// Start one past SelectionStart so a repeat press moves on from the current
-					// match.
-					intReturn = txtBox.Find(FindText, txtBox.SelectionStart + 1, txtBox.TextLength, 
+					// Start after the selection, at the caret when nothing is selected, so a repeat
+					// press moves on from the current match.
+					intReturn = txtBox.Find(FindText, txtBox.SelectionStart + txtBox.SelectionLength, txtBox.TextLength, 
 						RichTextBoxFinds.WholeWord | RichTextBoxFinds.MatchCase);
 				} 
 				else 
 				{
-					intReturn = txtBox.Find(FindText, txtBox.SelectionStart + 1, txtBox.TextLength, 
+					intReturn = txtBox.Find(FindText, txtBox.SelectionStart + txtBox.SelectionLength, txtBox.TextLength, 
 						RichTextBoxFinds.MatchCase);
 				}
 			} 
@@ -221,19 +221,19 @@ namespace RMSEdit
 			{
 				if(WholeWord) 
 				{
-					intReturn = txtBox.Find(FindText, txtBox.SelectionStart + 1, txtBox.TextLength, 
+					intReturn = txtBox.Find(FindText, txtBox.SelectionStart + txtBox.SelectionLength, txtBox.TextLength, 
 						RichTextBoxFinds.WholeWord);
 				} 
 				else 
 				{
-					intReturn = txtBox.Find(FindText, txtBox.SelectionStart + 1, txtBox.TextLength, 
+					intReturn = txtBox.Find(FindText, txtBox.SelectionStart + txtBox.SelectionLength, txtBox.TextLength, 
 						RichTextBoxFinds.None);
 				}
 			}
 			
 			// On a match, SelectMatch selects it; focusing the box makes the selection visible.
 			SelectMatch(txtBox, intReturn, FindText.Length);
-			if(intReturn > 0) 
+			if(intReturn >= 0) 
 			{
 				txtBox.Focus();
 			} 
@@ -255,6 +255,8 @@ namespace RMSEdit
 			// of the text, so this hits the first match.
 			if(intSwitch == !go) 
 			{
+				// A search that finds nothing keeps the selection, so it is emptied first.
+				txtBox.SelectionLength = 0;
 				if(MatchCase) 
 				{
 					if(WholeWord) 
@@ -291,31 +293,33 @@ namespace RMSEdit
 			} 
 			else if(intSwitch == (go)) 
 			{
-				// Each pass replaces the first remaining match from the start. When a search finds
-				// nothing, Find holds the number replaced.
+				// The search starts at the beginning of the text, and each pass after the last
+				// replacement, so replaced text is not searched again. When a search finds nothing,
+				// Find holds the number replaced.
+				txtBox.Select(0, 0);
 				for(Find = 0;Find <= txtBox.TextLength ; Find ++)
 				{
 					if(MatchCase) 
 					{
 						if(WholeWord) 
 						{
-							SelectMatch(txtBox, txtBox.Find(FindText, RichTextBoxFinds.WholeWord | 
+							SelectMatch(txtBox, txtBox.Find(FindText, txtBox.SelectionStart, RichTextBoxFinds.WholeWord | 
 								RichTextBoxFinds.MatchCase), FindText.Length);
 						} 
 						else 
 						{
-							SelectMatch(txtBox, txtBox.Find(FindText, RichTextBoxFinds.MatchCase), FindText.Length);
+							SelectMatch(txtBox, txtBox.Find(FindText, txtBox.SelectionStart, RichTextBoxFinds.MatchCase), FindText.Length);
 						}
 					} 
 					else 
 					{
 						if(WholeWord) 
 						{
-							SelectMatch(txtBox, txtBox.Find(FindText, RichTextBoxFinds.WholeWord), FindText.Length);
+							SelectMatch(txtBox, txtBox.Find(FindText, txtBox.SelectionStart, RichTextBoxFinds.WholeWord), FindText.Length);
 						} 
 						else 
 						{
-							SelectMatch(txtBox, txtBox.Find(FindText), FindText.Length);
+							SelectMatch(txtBox, txtBox.Find(FindText, txtBox.SelectionStart, RichTextBoxFinds.None), FindText.Length);
 						}
 					}
 					

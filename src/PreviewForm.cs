@@ -270,10 +270,13 @@ namespace RMSEdit
 
 		private void PreviewForm_FormClosing(object sender, FormClosingEventArgs e)
 		{
-			// Closing only hides, so the form and its RandomMap with the last map are kept for the
-			// next showing.
-			this.Hide();
-			e.Cancel = true;
+			// Closing by the user only hides, so the form and its RandomMap with the last map are
+			// kept for the next showing; an exit or shutdown closes it.
+			if (e.CloseReason == CloseReason.UserClosing)
+			{
+				this.Hide();
+				e.Cancel = true;
+			}
 		}
 
 		public byte[] RmsBuffer

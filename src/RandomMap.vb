@@ -318,9 +318,13 @@ Public Class RandomMap
                         ' One of parameters 5, 6 or 7 is chosen to supply the spell passed to
                         ' Create_Head.
                         Terrains = rnd(1, 3)
-                        If Terrains = 1 Then Terrains = rnd(rms.Commands(i).FromParameters(5), rms.Commands(i).ToParameters(5))
-                        If Terrains = 2 Then Terrains = rnd(rms.Commands(i).FromParameters(6), rms.Commands(i).ToParameters(6))
-                        If Terrains = 3 Then Terrains = rnd(rms.Commands(i).FromParameters(7), rms.Commands(i).ToParameters(7))
+                        If Terrains = 1 Then
+                            Terrains = rnd(rms.Commands(i).FromParameters(5), rms.Commands(i).ToParameters(5))
+                        ElseIf Terrains = 2 Then
+                            Terrains = rnd(rms.Commands(i).FromParameters(6), rms.Commands(i).ToParameters(6))
+                        ElseIf Terrains = 3 Then
+                            Terrains = rnd(rms.Commands(i).FromParameters(7), rms.Commands(i).ToParameters(7))
+                        End If
 
                         Create_Head(rnd(rms.Commands(i).FromParameters(0), rms.Commands(i).ToParameters(0)), rnd(rms.Commands(i).FromParameters(1), rms.Commands(i).ToParameters(1)), rnd(rms.Commands(i).FromParameters(2), rms.Commands(i).ToParameters(2)), rnd(rms.Commands(i).FromParameters(3), rms.Commands(i).ToParameters(3)), rnd(rms.Commands(i).FromParameters(4), rms.Commands(i).ToParameters(4)), Terrains, rnd(rms.Commands(i).FromParameters(8), rms.Commands(i).ToParameters(8)), rnd(rms.Commands(i).FromParameters(9), rms.Commands(i).ToParameters(9)), rnd(rms.Commands(i).FromParameters(10), rms.Commands(i).ToParameters(10)))
 
@@ -916,7 +920,8 @@ Exit_Sub:
                     Else
                         For OffX = 0 To 7
                             For OffY = 0 To 7
-                                If Land((SORXX + OffX - 3), (SORYY + OffY - 3)) = 0 Then SORfind = False
+                                ' A cell off the grid counts as no land.
+                                If SORXX + OffX < 3 OrElse SORXX + OffX > 130 OrElse SORYY + OffY < 3 OrElse SORYY + OffY > 130 OrElse Land((SORXX + OffX - 3), (SORYY + OffY - 3)) = 0 Then SORfind = False
                             Next
                         Next
                         If CheckSORRange(SORXX, SORYY, 15) = False Then

@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Text;
 using System.IO;
+using System.Linq;
 
 namespace RMSEdit
 {
@@ -169,7 +170,8 @@ namespace RMSEdit
             DecompiledForm = ReplaceConstants(DecompiledForm.ToLower());
 
             // Line numbers in error messages are the split index plus one, so they count from 1.
-            string[] lines = DecompiledForm.Split('\n');
+            // A Windows line ending counts as one break.
+            string[] lines = DecompiledForm.Replace("\r\n", "\n").Split('\n');
 
             for (int i = 0; i < lines.Length; i++)
             {
@@ -523,6 +525,11 @@ namespace RMSEdit
                     // Lines end with "\n" only, which matches the split done when compiling.
                     sb.Append("\n");
                 }
+                else
+                {
+                    // A blank slot's 60 bytes of values are skipped with it.
+                    br.ReadBytes(60);
+                }
             }
             br.Close();
             ms.Close();
@@ -576,9 +583,9 @@ namespace RMSEdit
         }
 
         /// <summary>
-        /// Names are substituted as plain substrings in array order, so a name that appears inside
-        /// another is affected by whichever comes first. Several groups reuse the same numbers, and
-        /// meaning comes only from the argument position.
+        /// Names are substituted as plain substrings, longest first, so a name that appears inside
+        /// another doesn't break it. Several groups reuse the same numbers, and meaning comes only
+        /// from the argument position.
         /// </summary>
         private ScriptConstant[] Constants = 
         { 
@@ -773,12 +780,12 @@ namespace RMSEdit
         };
 
         /// <summary>
-        /// Replaces every occurrence of each lowercased name with its decimal value, including
-        /// occurrences inside comments and longer words.
+        /// Replaces every occurrence of each lowercased name, longest first, with its decimal value,
+        /// including occurrences inside comments and longer words.
         /// </summary>
         private string ReplaceConstants(string script)
         {
-            foreach (ScriptConstant c in Constants)
+            foreach (ScriptConstant c in Constants.OrderByDescending(constant => constant.Name.Length))
             {
                 script = script.Replace(c.Name.ToLower(), System.Convert.ToString(c.Value));
             }

@@ -281,6 +281,14 @@ namespace RMSEdit {
 				((MainForm)this.Parent).FocusScript();
 		}
 
+		protected override void Dispose(bool disposing) {
+			base.Dispose(disposing);
+			if (disposing) {
+				normalFont.Dispose();
+				argumentFont.Dispose();
+			}
+		}
+
 		protected override void OnPaintBackground(PaintEventArgs e) {
 			base.OnPaintBackground(e);
 			e.Graphics.FillRectangle(Brushes.LightYellow, this.PaintBounds);

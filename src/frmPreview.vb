@@ -149,7 +149,8 @@ Public Class frmPreview
 
     Private Sub txtSeed_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles txtSeed.TextChanged
         If txtSeed.Text = "" Then txtSeed.Text = 0
-        Dim lngTemp As Long = CLng(txtSeed.Text)
+        ' Val takes the leading number, so a character that is no digit, such as "?", drops out.
+        Dim lngTemp As Long = Val(txtSeed.Text)
         If lngTemp < 0 Then lngTemp = 0
         ' MaxLength 10 allows up to 9999999999, which fits a Long but not an Integer, so clamping
         ' here keeps the CInt in GenerateMap from overflowing.

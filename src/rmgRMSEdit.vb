@@ -37,7 +37,9 @@ Module rmgRMSEdit
         ' Script is only set when the file loads; on failure it keeps the caller's text.
         If DecompileRMS(Filename, rms) Then
             Script = RMStoText(rms)
+            Return True
         End If
+        Return False
     End Function
 
     ' Name: Function DecompileRMS

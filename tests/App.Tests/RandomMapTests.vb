@@ -66,6 +66,23 @@ Namespace RMSEdit
         End Sub
 
         <Fact>
+        Public Sub ABaseBoxReachingTheGridEdgeStillFindsItsSpot()
+            ' Land from x = 100 to the edge; with this seed a spot too near the edge is drawn first.
+            Dim rm As New RandomMap With {.RmsBuffer = Script({1, 1, 2, 30, 15, 100, 0, 127, 127}, {2, 0, 2, 0, 120, 60, 127, 67})}
+            Assert.True(rm.Generate(1, 1))
+            Assert.InRange(rm.DatBuffer(81987 + 4) \ 2, 103, 123)
+        End Sub
+
+        <Fact>
+        Public Sub AHeadGetsTheSpellOfTheOneRangeDrawn()
+            ' Spell ranges 2, 3 and 9; with this seed the first is drawn. The spell record follows the
+            ' head's own, and its char 9 is the spell.
+            Dim rm As New RandomMap With {.RmsBuffer = Script({1, 1, 2, 30, 15, 10, 10, 117, 117}, {6, 1, 0, 5, 5, 10, 2, 3, 9, 10, 10, 117, 117})}
+            Assert.True(rm.Generate(0, 1))
+            Assert.Equal(2, rm.DatBuffer(81987 + 55 + 8))
+        End Sub
+
+        <Fact>
         Public Sub CalcStatsCountsTheLandAndIslandsOfTheMap()
             ' Two RECTANGLE islands fill their boxes: 10 x 10 cells of height 15 and 5 x 5 of 20.
             Dim rm As New RandomMap With {.RmsBuffer = Script({1, 1, 2, 30, 15, 10, 10, 19, 19}, {1, 1, 2, 30, 20, 50, 50, 54, 54})}

@@ -18,6 +18,28 @@ Namespace RMSEdit
         End Sub
 
         <Fact>
+        Public Sub ASeedBoxHoldingAQuestionMarkKeepsItsNumber()
+            Using form As New frmPreview
+                Dim seed = form.Controls.Find("txtSeed", True)(0)
+                seed.Text = "5?"
+                Assert.Equal("5", seed.Text)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub DecompileRMSReadsAScriptFileIntoText()
+            ' Smooth: 4 in the first record.
+            Dim file = IO.Path.GetTempFileName()
+            Dim bytes(6099) As Byte
+            bytes(0) = 3 : bytes(1) = 4 : bytes(31) = 4
+            IO.File.WriteAllBytes(file, bytes)
+            Dim text As String = Nothing
+            Assert.True(rmgRMSEdit.DecompileRMS(file, text))
+            Assert.Contains("Smooth:4", text)
+            IO.File.Delete(file)
+        End Sub
+
+        <Fact>
         Public Sub TheOlderScreenShowsAndGeneratesWithItsResources()
             Using form As New frmPreview
                 form.Show()

@@ -1,6 +1,7 @@
 using System;
 using System.IO;
 using System.Linq;
+using System.Reflection;
 using System.Windows.Forms;
 using Xunit;
 
@@ -96,16 +97,62 @@ namespace RMSEdit
 		[Fact]
 		public void FindNextAndReplaceWorkOnTheEditor()
 		{
-			form.txtScript.Text = "Island: 1, BLOB, 30\nIsland: 2, blob, 40";
+			// Mono's whole-word search takes a comma for part of the word, so the second blob
+			// stands in a comment.
+			form.txtScript.Text = "Island: 1, BLOB, 30\n// blob island";
 			FindReplaceForm find = new FindReplaceForm(form.txtScript);
 
 			find.FindNext("blob", form.txtScript, false, false);
 			Assert.Equal(11, form.txtScript.SelectionStart);
 			find.FindNext("blob", form.txtScript, false, false);
-			Assert.Equal(31, form.txtScript.SelectionStart);
+			Assert.Equal(23, form.txtScript.SelectionStart);
 
 			find.FindAndReplace("blob", "RAGGED", form.txtScript, false, true, true);
-			Assert.Equal("Island: 1, BLOB, 30\nIsland: 2, RAGGED, 40", form.txtScript.Text);
+			Assert.Equal("Island: 1, BLOB, 30\n// RAGGED island", form.txtScript.Text);
+
+			// A match at the caret is found; a Replace that finds nothing leaves the selected text.
+			form.txtScript.Select(0, 0);
+			Assert.Equal(0, ClosingMessageBoxes(() => find.FindNext("Island", form.txtScript, true, false)));
+			Assert.Equal(0, form.txtScript.SelectionStart);
+			Assert.Equal(1, ClosingMessageBoxes(() => find.FindAndReplace("zzz", "x", form.txtScript, false, false, false)));
+			Assert.Equal("Island: 1, BLOB, 30\n// RAGGED island", form.txtScript.Text);
+
+			// Replace All ends, and reports once, when the replacement holds the text.
+			form.txtScript.Text = "Island: 2, BLOB, 30\nIsland: 1, blob, 40";
+			Assert.Equal(1, ClosingMessageBoxes(() => find.FindAndReplace("blob", "blobs", form.txtScript, true, false, false)));
+			Assert.Equal("Island: 2, blobs, 30\nIsland: 1, blobs, 40", form.txtScript.Text);
+		}
+
+		[Fact]
+		public void ClosingTheMapGeneratorHidesItButAnExitClosesIt()
+		{
+			form.preview.Show();
+			form.preview.Close();
+			Assert.False(form.preview.Visible);
+			Assert.False(form.preview.IsDisposed);
+
+			FormClosingEventArgs exit = new FormClosingEventArgs(CloseReason.ApplicationExitCall, false);
+			typeof(Form).GetMethod("OnFormClosing", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(form.preview, new object[] { exit });
+			Assert.False(exit.Cancel);
+		}
+
+		/// <summary>
+		/// Runs action, pressing OK on each message box it shows; returns how many it showed.
+		/// </summary>
+		private static int ClosingMessageBoxes(Action action)
+		{
+			int shown = 0;
+			using (Timer timer = new Timer { Interval = 50 })
+			{
+				timer.Tick += (s, e) =>
+				{
+					foreach (Form box in Application.OpenForms)
+						if (box.Modal) { shown++; box.Close(); break; }
+				};
+				timer.Start();
+				action();
+			}
+			return shown;
 		}
 	}
 }

@@ -41,6 +41,20 @@ namespace RMSEdit
 		{
 			Assert.Equal(new[] { "Island:2,1,30,15,10,10,117,117", "RSGen:3,2,3,10,10,RND(100-117),117", "God:OFF" },
 				RoundTrip("ISLAND: 2, RAGGED, 30, 15, 10, 10, 117, 117 // two\nRSGen: GREEN, 2, 3, 10, 10, RND(100-117), 117\n\ngod: off"));
+			// Windows line endings, and a name that holds a shorter one (STONE_HEAD).
+			Assert.Equal(new[] { "Object:1,5,9,0,10,10,117,117", "God:ON" },
+				RoundTrip("Object: 1, CATEGORY_SCENERY, SCENERY_STONE_HEAD, 0, 10, 10, 117, 117\r\n\r\nGod: ON\r\n"));
+		}
+
+		[Fact]
+		public void BlankRecordsAreSkippedWhole()
+		{
+			// Smooth: 5 in the third record, after two blank ones.
+			byte[] bytes = new byte[6100];
+			bytes[122] = 3; bytes[123] = 5; bytes[153] = 5;
+			File.WriteAllBytes(rms, bytes);
+			Assert.True(script.OpenScript(rms));
+			Assert.Equal(new[] { "Smooth:5" }, script.DecompiledScript.Split('\n').Skip(3).Where(l => l.Length > 0));
 		}
 
 		[Fact]
