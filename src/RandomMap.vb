@@ -917,11 +917,13 @@ Exit_Sub:
                     SORYY = rnd(YLowbound, YHighBound)
                     If Land(SORXX, SORYY) = 0 Then
                         SORfind = False
+                    ElseIf SORXX < 3 Or SORXX > 123 Or SORYY < 3 Or SORYY > 123 Then
+                        ' The square would reach off the grid, where there is no land.
+                        SORfind = False
                     Else
                         For OffX = 0 To 7
                             For OffY = 0 To 7
-                                ' A cell off the grid counts as no land.
-                                If SORXX + OffX < 3 OrElse SORXX + OffX > 130 OrElse SORYY + OffY < 3 OrElse SORYY + OffY > 130 OrElse Land((SORXX + OffX - 3), (SORYY + OffY - 3)) = 0 Then SORfind = False
+                                If Land((SORXX + OffX - 3), (SORYY + OffY - 3)) = 0 Then SORfind = False
                             Next
                         Next
                         If CheckSORRange(SORXX, SORYY, 15) = False Then
