@@ -248,12 +248,10 @@ namespace RMSEdit
 			bool ReplaceAll, bool MatchCase, bool WholeWord)
 		{
 			int Find = 0;
-			bool go = true;		
-			bool intSwitch = ReplaceAll;
 			
 			// ReplaceAll false: a single replace. Find with no start searches from the beginning
 			// of the text, so this hits the first match.
-			if(intSwitch == !go) 
+			if(!ReplaceAll) 
 			{
 				// A search that finds nothing keeps the selection, so it is emptied first.
 				txtBox.SelectionLength = 0;
@@ -291,7 +289,7 @@ namespace RMSEdit
 						"Find and Replace", MessageBoxButtons.OK, MessageBoxIcon.Information);
 				}
 			} 
-			else if(intSwitch == (go)) 
+			else 
 			{
 				// The search starts at the beginning of the text, and each pass after the last
 				// replacement, so replaced text is not searched again. When a search finds nothing,
