@@ -64,8 +64,7 @@ namespace RMSEdit {
 								if (!inCurrentCommand)
 									break;
 
-								tempCommandName = reader.GetAttribute("name");
-								argumentNames.Add(tempCommandName);
+								argumentNames.Add(reader.GetAttribute("name"));
 
 								inArgument = true;
 								break;
@@ -142,9 +141,6 @@ namespace RMSEdit {
 		#region Constructors
 
 		public SyntaxToolTip() {
-			SyntaxCommand cmd = new SyntaxCommand();
-			cmd.GetCommandInfo("RSGen");
-
 			normalFont = new Font("Arial", 9F);
 			argumentFont = new Font(normalFont, FontStyle.Bold);
 
@@ -233,10 +229,10 @@ namespace RMSEdit {
 
 			// Only text before the first ':' is the command name, so "Island: a, b" looks up
 			// "Island"; a line without ':' shows no tip.
-			int commaIndex = line.IndexOf(':');
+			int colonIndex = line.IndexOf(':');
 
-			if (commaIndex >= 0) {
-				commandName = line.Substring(0, commaIndex);
+			if (colonIndex >= 0) {
+				commandName = line.Substring(0, colonIndex);
 				commandName = commandName.Trim(' ', '\t');
 
 				if (cmd.GetCommandInfo(commandName)) {
