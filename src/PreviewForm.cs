@@ -49,15 +49,14 @@ namespace RMSEdit
 		private void mapViewer_MouseMove(object sender, MouseEventArgs e)
 		{
 			int mapX, mapY;
-			Point zero = mapViewer.MapStartPos;
 			
 			// Offset pixel plus scroll start, divided by scale, wrapped to 0-127. Example: start X
 			// 300, e.X 100, scale 3 gives 400 / 3 = 133, and 133 % 128 = 5.
-			mapX = (zero.X + e.X) / mapViewer.MapScale % 128;
+			mapX = (mapViewer.MapStartPos.X + e.X) / mapViewer.MapScale % 128;
 			mapY = (mapViewer.MapStartPos.Y + e.Y) / mapViewer.MapScale % 128;
 
 			// The label only updates while no button is held, so it stays put during a drag.
-			if(e.Button == 0)
+			if(e.Button == MouseButtons.None)
 			{
 				lblMousePosition.Text = String.Format("Mouse Position : {0}, {1}", mapX, mapY);
 			}
@@ -207,18 +206,18 @@ namespace RMSEdit
 					} while (foundNonNum);
 
 					// paste it in
-					int theSelLength = (txtSeed.TextLength - txtSeed.SelectionLength);
+					int keptLength = (txtSeed.TextLength - txtSeed.SelectionLength);
 					// Room left is MaxLength minus the text that stays outside the selection.
 					// Example: 10 max, 8 chars with 3 selected leaves room for 5, so a 7-digit
 					// paste is cut to 5.
-					int theExtraLength = (txtSeed.MaxLength - theSelLength);
+					int roomLeft = (txtSeed.MaxLength - keptLength);
 
 					// With no room left, the paste is ignored.
-					if (theExtraLength > 0)
+					if (roomLeft > 0)
 					{
-						if (ctrlV.Length > theExtraLength)
+						if (ctrlV.Length > roomLeft)
 						{
-							ctrlV = ctrlV.Remove(theExtraLength, (ctrlV.Length - theExtraLength));
+							ctrlV = ctrlV.Remove(roomLeft, (ctrlV.Length - roomLeft));
 						}
 						txtSeed.SelectedText = ctrlV;
 					}
