@@ -147,7 +147,7 @@ namespace RMSEdit
                 }
                 return true;
             }
-            catch(Exception e)
+            catch(Exception)
             {
                 return false;
             }
@@ -208,12 +208,11 @@ namespace RMSEdit
         //Cleans up each line of it's garbage
         private void ParseLine(BinaryWriter bw, int lineNum, string line)
         {
-            byte b1 = 0;
-            // Slots past the command's argument count stay zero in the written record. us1 holds
-            // low values and us2 holds high values, and the two are equal unless RND gives a
-            // range.
-            UInt16[] us1 = new UInt16[15];
-            UInt16[] us2 = new UInt16[15];
+            byte commandId = 0;
+            // Slots past the command's argument count stay zero in the written record. Low and high
+            // values are equal unless RND gives a range.
+            UInt16[] lowValues = new UInt16[15];
+            UInt16[] highValues = new UInt16[15];
 
             try
             {
@@ -236,20 +235,20 @@ namespace RMSEdit
                 byte i, j, l;
 
                 //Identifies command by a two character identifier
-                string str = line.Substring(0, 2);
-                // Starts at 1 so that the "Unknown" entry at index 0 can never match. b1 stays 0
-                // when nothing matches.
+                string prefix = line.Substring(0, 2);
+                // Starts at 1 so that the "Unknown" entry at index 0 can never match. commandId stays
+                // 0 when nothing matches.
                 for (i = 1; i < 12; i++)
                 {
-                    if (str == ScriptCommands[i].Substring(0, 2).ToLower())
+                    if (prefix == ScriptCommands[i].Substring(0, 2).ToLower())
                     {
-                        b1 = i;
+                        commandId = i;
                         break;
                     }
                 }
 
                 //Checks if command found
-                if (b1 == 0)
+                if (commandId == 0)
                 {
                     //Unknown command
                     AddCompileError(String.Format("Line: {0} Unknown command", lineNum));
@@ -268,7 +267,7 @@ namespace RMSEdit
                     }
                 }
 
-                if (j != CommandArguments[b1])
+                if (j != CommandArguments[commandId])
                 {
                     AddCompileError(String.Format("Line: {0} Wrong number of arguments", lineNum));
                     return;
@@ -280,27 +279,27 @@ namespace RMSEdit
                 // IndexOf gives -1 and nothing is removed.
                 line = line.Remove(0, sep + 1);
 
-                string[] strings = line.Split(',', '.');
+                string[] arguments = line.Split(',', '.');
                 
                 uint temp;
 
                 //for each argument
-                for (j = 0; j < CommandArguments[b1]; j++)
+                for (j = 0; j < CommandArguments[commandId]; j++)
                 {
                     //works out if being used as an on/off value
                     try
                     {
-                        string s = TrimLine(strings[j]);
+                        string s = TrimLine(arguments[j]);
                         switch (s)
                         {
                             // ON and OFF set both low and high values to 1 or 0.
                             case "on":
-                                us1[j] = 1;
-                                us2[j] = 1;
+                                lowValues[j] = 1;
+                                highValues[j] = 1;
                                 break;
                             case "off":
-                                us1[j] = 0;
-                                us2[j] = 0;
+                                lowValues[j] = 0;
+                                highValues[j] = 0;
                                 break;
                             default:
                                 
@@ -320,7 +319,6 @@ namespace RMSEdit
                                             //Works out if it is in hex
                                             if (rnd[l].StartsWith("0x"))
                                             {
-                                                rnd[l].Remove(0, 2);
                                                 temp = Convert.ToUInt32(rnd[l], 16);
                                             }
                                             else
@@ -338,15 +336,15 @@ namespace RMSEdit
 
                                             if(l == 0)
                                             {
-                                                us1[j] = Convert.ToUInt16(temp);
+                                                lowValues[j] = Convert.ToUInt16(temp);
                                             }
                                             else
                                             {
-                                                us2[j] = Convert.ToUInt16(temp);
+                                                highValues[j] = Convert.ToUInt16(temp);
                                             }   
                                         }
                                     }
-                                    catch (Exception e)
+                                    catch (Exception)
                                     {
                                         //Syntax error in rnd
                                         AddCompileError(String.Format("Line: {0} Argument {1} Error in RND. Format is RND(1-100)", lineNum, j + 1));
@@ -358,7 +356,6 @@ namespace RMSEdit
                                     //Works out if it is in hex
                                     if (s.StartsWith("0x"))
                                     {
-                                        s.Remove(0, 2);
                                         temp = Convert.ToUInt32(s, 16);
                                     }
                                     else
@@ -366,15 +363,14 @@ namespace RMSEdit
                                         temp = Convert.ToUInt32(s);
                                     }
 
-                                    //special check for commands 9/10
-                                    if (b1 == 9 || b1 == 10)
+                                    //special check for Spells and Huts
+                                    if ((Commands)commandId == Commands.Spells || (Commands)commandId == Commands.Huts)
                                     {
-                                        byte[] bytes = new byte[4];
-                                        Array.Copy(BitConverter.GetBytes(temp), 0, bytes, 0, 4);
-                                        us1[0] = BitConverter.ToUInt16(bytes, 0);
-                                        us1[1] = BitConverter.ToUInt16(bytes, 2);
-                                        us2[0] = us1[0];
-                                        us2[1] = us1[1];
+                                        byte[] bytes = BitConverter.GetBytes(temp);
+                                        lowValues[0] = BitConverter.ToUInt16(bytes, 0);
+                                        lowValues[1] = BitConverter.ToUInt16(bytes, 2);
+                                        highValues[0] = lowValues[0];
+                                        highValues[1] = lowValues[1];
                                     }
                                     else
                                     {
@@ -385,14 +381,14 @@ namespace RMSEdit
                                             AddCompileError(String.Format("Line: {0} Argument {1} is too large", lineNum, j + 1));
                                             return;
                                         }
-                                        us1[j] = Convert.ToUInt16(temp);
-                                        us2[j] = us1[j];
+                                        lowValues[j] = Convert.ToUInt16(temp);
+                                        highValues[j] = lowValues[j];
                                     }
                                 }
                                 break;
                         }
                     }
-                    catch (Exception e)
+                    catch (Exception)
                     {
                         //general error in argument
                         AddCompileError(String.Format("Line: {0} Syntax error in argument {1}", lineNum, j + 1));
@@ -401,18 +397,18 @@ namespace RMSEdit
                 }
                 
                 //Writes command
-                bw.Write(b1);
+                bw.Write(commandId);
                 for (l = 0; l < 15; l++)
                 {
-                    bw.Write(us1[l]);
+                    bw.Write(lowValues[l]);
                 }
                 for (l = 0; l < 15; l++)
                 {
-                    bw.Write(us2[l]);
+                    bw.Write(highValues[l]);
                 }
                 CommandCount++;
             }
-            catch (Exception e)
+            catch (Exception)
             {
                 //general error
                 AddCompileError(String.Format("Line: {0} Syntax error", lineNum));
@@ -425,8 +421,8 @@ namespace RMSEdit
         /// </summary>
         private string TrimLine(string line)
         {
-            line = line.Trim(('\t'));
-            line = line.Trim((' '));
+            line = line.Trim('\t');
+            line = line.Trim(' ');
 
             return line;
         }
@@ -442,9 +438,9 @@ namespace RMSEdit
         /// </summary>
         private void DecompileScript()
         {
-            byte b1;
-            UInt16[] us1 = new UInt16[15];
-            UInt16[] us2 = new UInt16[15];
+            byte commandId;
+            UInt16[] lowValues = new UInt16[15];
+            UInt16[] highValues = new UInt16[15];
 
             StringBuilder sb = new StringBuilder();
 
@@ -457,42 +453,42 @@ namespace RMSEdit
 
             for (int i = 0; i < 100; i++)
             {
-                b1 = br.ReadByte();
+                commandId = br.ReadByte();
 
                 //Checks for a blank command
-                if (b1 != 0)
+                if (commandId != 0)
                 {
                     //Checks for an unknown command number
-                    if (b1 > 11)
+                    if ((Commands)commandId > Commands.God)
                     {
-                        b1 = 0;
+                        commandId = 0;
                     }
 
-                    sb.Append(ScriptCommands[b1]);
+                    sb.Append(ScriptCommands[commandId]);
                     sb.Append(":");
 
                     for (int j = 0; j < 15; j++)
                     {
-                        us1[j] = br.ReadUInt16();
+                        lowValues[j] = br.ReadUInt16();
                     }
                     for (int k = 0; k < 15; k++)
                     {
-                        us2[k] = br.ReadUInt16();
+                        highValues[k] = br.ReadUInt16();
                     }
 
                     // Spells and Huts always print their 32-bit value, 0x and eight hex digits.
                     // Otherwise equal low and high values print as a single value. God prints ON
                     // when the value is non-zero and OFF when it is zero. Unequal values print as
                     // RND(low-high).
-                    for (int x = 0; x < CommandArguments[b1]; x++)
+                    for (int x = 0; x < CommandArguments[commandId]; x++)
                     {
                         //Checks if numbers are different
-                        if (us1[x] == us2[x] && b1 != 9 && b1 != 10)
+                        if (lowValues[x] == highValues[x] && (Commands)commandId != Commands.Spells && (Commands)commandId != Commands.Huts)
                         {
-                            if (b1 == 11)
+                            if ((Commands)commandId == Commands.God)
                             {
                                 //uses on/off value for god powers
-                                if (us1[x] == 0)
+                                if (lowValues[x] == 0)
                                 {
                                     sb.Append("OFF");
                                 }
@@ -503,21 +499,21 @@ namespace RMSEdit
                             }
                             else
                             {
-                                sb.Append(us1[x]); //Not a range
+                                sb.Append(lowValues[x]); //Not a range
                             }
                         }
-                        else if (b1 == 9 || b1 == 10) //Special case for commands 9/10
+                        else if ((Commands)commandId == Commands.Spells || (Commands)commandId == Commands.Huts) //Special case for Spells and Huts
                         {
                             byte[] bytes = new byte[4];
-                            Array.Copy(BitConverter.GetBytes(us1[0]), 0, bytes, 0, 2);
-                            Array.Copy(BitConverter.GetBytes(us1[1]), 0, bytes, 2, 2);
+                            Array.Copy(BitConverter.GetBytes(lowValues[0]), 0, bytes, 0, 2);
+                            Array.Copy(BitConverter.GetBytes(lowValues[1]), 0, bytes, 2, 2);
                             sb.AppendFormat("0x{0:X8}", BitConverter.ToUInt32(bytes, 0));
                         }
                         else
                         {
-                            sb.AppendFormat("RND({0}-{1})", us1[x], us2[x]); //Is a range
+                            sb.AppendFormat("RND({0}-{1})", lowValues[x], highValues[x]); //Is a range
                         }
-                        if (x < CommandArguments[b1] - 1)
+                        if (x < CommandArguments[commandId] - 1)
                         {
                             sb.Append(",");
                         }
