@@ -89,7 +89,7 @@ Public Class RandomMap
     ''' </summary>
     Public Function GenerateMap(ByRef dat As String, ByRef hdr As String, ByVal rms As RMS.RandomMapScript, ByVal noplayers As Integer, ByVal seed As Integer, ByRef Errors As Label, Optional ByVal CalculateStats As Boolean = True) As Boolean
 
-        Dim holder, data As String
+        Dim data As String
         Dim i, j As Integer
         Try
             ' A fixed seed makes the output repeatable: the same seed and script give the same
@@ -141,7 +141,6 @@ Public Class RandomMap
             End If
 
             data = Nothing
-            holder = New String(Chr(0), 110149)
 
             ' Rows are written from y = 127 down to y = 0, x varying fastest, and each height as
             ' two chars, low byte first. For example, 300 is written as Chr(44) then Chr(1).
@@ -156,7 +155,6 @@ Public Class RandomMap
             dat = map
             hdr = header
             Errors.Text = strError
-            hdr = header
             Statistics.Text = StatsText
             ' True here means failure.
             Return isError
@@ -227,11 +225,11 @@ Public Class RandomMap
     Public Sub ProcessScript(ByVal rms As RMS.RandomMapScript)
         Dim GodMode As Boolean
 
-        Dim SMOP, SMOP2 As Integer
+        Dim Spells, Huts As Integer
 
         ' Island repeat counts are drawn in a first pass so the progress maximum can be sized. The
         ' second pass reuses them, and these draws come before every other rnd call.
-        Dim procint(99) As Integer
+        Dim IslandRepeats(99) As Integer
         Dim i, j As Integer
         CountRS = 0
         ' Until a tribe's base is placed its SOR stays at (0, 0). CheckSORRange still keeps
@@ -242,19 +240,19 @@ Public Class RandomMap
         Next
         Dim ObjectTemplate As String
         Dim FrqWil, FrqTree As Single
-        Dim Terrains As Integer
-        Dim ter3, LANDh As Byte
-        Dim num1() As Byte
-        Dim lnd1() As Byte
-        Dim num2() As Byte
-        Dim lnd2() As Byte
+        Dim HeadSpell As Integer
+        Dim Landscape, TreeStyle As Byte
+        Dim SpellsLow() As Byte
+        Dim SpellsHigh() As Byte
+        Dim HutsLow() As Byte
+        Dim HutsHigh() As Byte
         ' Type 1 adds one progress step per island; types 2 to 11 add one step each. Types 7 to 11
         ' never call UpdateProgress, so this is an upper bound.
         For i = 0 To 99
             If rms.Commands(i).CommandType = 1 Then 'Land:Island
                 ' rnd includes both bounds.
-                procint(i) = rnd(rms.Commands(i).FromParameters(0), rms.Commands(i).ToParameters(0))
-                Progress.Maximum += procint(i)
+                IslandRepeats(i) = rnd(rms.Commands(i).FromParameters(0), rms.Commands(i).ToParameters(0))
+                Progress.Maximum += IslandRepeats(i)
             ElseIf rms.Commands(i).CommandType > 0 And rms.Commands(i).CommandType < 12 Then
                 Progress.Maximum += 1
             End If
@@ -267,7 +265,7 @@ Public Class RandomMap
                         txtProgress("Creating Land/Lakes")
                         ' The corner limits are fixed at 3 to 15. Parameters 4 to 7 give the
                         ' bounding box.
-                        For j = 1 To procint(i) 'Times to create an Island
+                        For j = 1 To IslandRepeats(i) 'Times to create an Island
                             Island(rnd(rms.Commands(i).FromParameters(1), rms.Commands(i).ToParameters(1)), rnd(rms.Commands(i).FromParameters(2), rms.Commands(i).ToParameters(2)), rnd(rms.Commands(i).FromParameters(3), rms.Commands(i).ToParameters(3)), 3, 15, rnd(rms.Commands(i).FromParameters(4), rms.Commands(i).ToParameters(4)), rnd(rms.Commands(i).FromParameters(5), rms.Commands(i).ToParameters(5)), rnd(rms.Commands(i).FromParameters(6), rms.Commands(i).ToParameters(6)), rnd(rms.Commands(i).FromParameters(7), rms.Commands(i).ToParameters(7)))
                         Next
                     Case 2 ' Object:RSGen
@@ -317,16 +315,16 @@ Public Class RandomMap
                         txtProgress("Creating Stone Heads")
                         ' One of parameters 5, 6 or 7 is chosen to supply the spell passed to
                         ' Create_Head.
-                        Terrains = rnd(1, 3)
-                        If Terrains = 1 Then
-                            Terrains = rnd(rms.Commands(i).FromParameters(5), rms.Commands(i).ToParameters(5))
-                        ElseIf Terrains = 2 Then
-                            Terrains = rnd(rms.Commands(i).FromParameters(6), rms.Commands(i).ToParameters(6))
-                        ElseIf Terrains = 3 Then
-                            Terrains = rnd(rms.Commands(i).FromParameters(7), rms.Commands(i).ToParameters(7))
+                        HeadSpell = rnd(1, 3)
+                        If HeadSpell = 1 Then
+                            HeadSpell = rnd(rms.Commands(i).FromParameters(5), rms.Commands(i).ToParameters(5))
+                        ElseIf HeadSpell = 2 Then
+                            HeadSpell = rnd(rms.Commands(i).FromParameters(6), rms.Commands(i).ToParameters(6))
+                        ElseIf HeadSpell = 3 Then
+                            HeadSpell = rnd(rms.Commands(i).FromParameters(7), rms.Commands(i).ToParameters(7))
                         End If
 
-                        Create_Head(rnd(rms.Commands(i).FromParameters(0), rms.Commands(i).ToParameters(0)), rnd(rms.Commands(i).FromParameters(1), rms.Commands(i).ToParameters(1)), rnd(rms.Commands(i).FromParameters(2), rms.Commands(i).ToParameters(2)), rnd(rms.Commands(i).FromParameters(3), rms.Commands(i).ToParameters(3)), rnd(rms.Commands(i).FromParameters(4), rms.Commands(i).ToParameters(4)), Terrains, rnd(rms.Commands(i).FromParameters(8), rms.Commands(i).ToParameters(8)), rnd(rms.Commands(i).FromParameters(9), rms.Commands(i).ToParameters(9)), rnd(rms.Commands(i).FromParameters(10), rms.Commands(i).ToParameters(10)))
+                        Create_Head(rnd(rms.Commands(i).FromParameters(0), rms.Commands(i).ToParameters(0)), rnd(rms.Commands(i).FromParameters(1), rms.Commands(i).ToParameters(1)), rnd(rms.Commands(i).FromParameters(2), rms.Commands(i).ToParameters(2)), rnd(rms.Commands(i).FromParameters(3), rms.Commands(i).ToParameters(3)), rnd(rms.Commands(i).FromParameters(4), rms.Commands(i).ToParameters(4)), HeadSpell, rnd(rms.Commands(i).FromParameters(8), rms.Commands(i).ToParameters(8)), rnd(rms.Commands(i).FromParameters(9), rms.Commands(i).ToParameters(9)), rnd(rms.Commands(i).FromParameters(10), rms.Commands(i).ToParameters(10)))
 
                     Case 7 ' Object:Object
                         txtProgress("Creating Custom Objects") 'not tested
@@ -335,19 +333,19 @@ Public Class RandomMap
                             ' Counts failed land searches for this object.
                             Dim terrainchecker = 0
 
-                            Dim obj1, obj2, obj3, obj4 As Integer
+                            Dim X1, X2, Y1, Y2 As Integer
 
                             Dim terrx, terry As Integer
                             ' Each try draws new bounds from parameters 4/6 (x) and 5/7 (y), then
                             ' a cell between them. After 32001 misses the last cell drawn is used
                             ' even if it is water.
                             Do
-                                obj1 = rnd(rms.Commands(i).FromParameters(4), rms.Commands(i).ToParameters(4))
-                                obj2 = rnd(rms.Commands(i).FromParameters(6), rms.Commands(i).ToParameters(6))
-                                terrx = rnd(obj1, obj2)
-                                obj3 = rnd(rms.Commands(i).FromParameters(5), rms.Commands(i).ToParameters(5))
-                                obj4 = rnd(rms.Commands(i).FromParameters(7), rms.Commands(i).ToParameters(7))
-                                terry = rnd(obj3, obj4)
+                                X1 = rnd(rms.Commands(i).FromParameters(4), rms.Commands(i).ToParameters(4))
+                                X2 = rnd(rms.Commands(i).FromParameters(6), rms.Commands(i).ToParameters(6))
+                                terrx = rnd(X1, X2)
+                                Y1 = rnd(rms.Commands(i).FromParameters(5), rms.Commands(i).ToParameters(5))
+                                Y2 = rnd(rms.Commands(i).FromParameters(7), rms.Commands(i).ToParameters(7))
+                                terry = rnd(Y1, Y2)
 
                                 ' A nonzero height converts to True, so this means the cell is
                                 ' land.
@@ -365,20 +363,20 @@ Public Class RandomMap
                     Case 8 ' Header:Landscape 
                         ' These are Bytes, so a drawn value above 255 throws, and the Catch below
                         ' reports it as an error on this command.
-                        ter3 = rnd(rms.Commands(i).FromParameters(0), rms.Commands(i).ToParameters(0))
-                        LANDh = rnd(rms.Commands(i).FromParameters(1), rms.Commands(i).ToParameters(1))
+                        Landscape = rnd(rms.Commands(i).FromParameters(0), rms.Commands(i).ToParameters(0))
+                        TreeStyle = rnd(rms.Commands(i).FromParameters(1), rms.Commands(i).ToParameters(1))
 
                     Case 9 ' Header:Spells
                         ' Only FromParameters is read here; the To range is ignored. Bytes 0 and 1
                         ' of each value are used.
-                        num1 = System.BitConverter.GetBytes(rms.Commands(i).FromParameters(0))
-                        lnd1 = System.BitConverter.GetBytes(rms.Commands(i).FromParameters(1))
-                        SMOP = BytesToInt(lnd1(1), lnd1(0), num1(1), num1(0))
+                        SpellsLow = System.BitConverter.GetBytes(rms.Commands(i).FromParameters(0))
+                        SpellsHigh = System.BitConverter.GetBytes(rms.Commands(i).FromParameters(1))
+                        Spells = BytesToInt(SpellsHigh(1), SpellsHigh(0), SpellsLow(1), SpellsLow(0))
 
                     Case 10 ' Header:Huts
-                        num2 = System.BitConverter.GetBytes(rms.Commands(i).FromParameters(0))
-                        lnd2 = System.BitConverter.GetBytes(rms.Commands(i).FromParameters(1))
-                        SMOP2 = BytesToInt(lnd2(1), lnd2(0), num2(1), num2(0))
+                        HutsLow = System.BitConverter.GetBytes(rms.Commands(i).FromParameters(0))
+                        HutsHigh = System.BitConverter.GetBytes(rms.Commands(i).FromParameters(1))
+                        Huts = BytesToInt(HutsHigh(1), HutsHigh(0), HutsLow(1), HutsLow(0))
 
                     Case 11 ' Header:God
                         ' Any nonzero draw gives True.
@@ -400,7 +398,7 @@ Public Class RandomMap
         End Try
         ' Header commands that never ran leave their values at 0 or False.
         txtProgress("Creating Header")
-        Createheader(ter3, LANDh, SMOP, SMOP2, GodMode)
+        Createheader(Landscape, TreeStyle, Spells, Huts, GodMode)
 
     End Sub
 
@@ -593,8 +591,8 @@ Public Class RandomMap
                 i = 0
                 ' The centre is kept half a diameter inside the box. For a box of 10 to 117 with d
                 ' = 30, the centre falls in 25 to 102.
-                CornerLoc(0, 0) = CInt(rnd(X1 + MaxIslandDiameter \ 2, X2 - MaxIslandDiameter \ 2))
-                CornerLoc(0, 1) = CInt(rnd(Y1 + MaxIslandDiameter \ 2, Y2 - MaxIslandDiameter \ 2))
+                CornerLoc(0, 0) = rnd(X1 + MaxIslandDiameter \ 2, X2 - MaxIslandDiameter \ 2)
+                CornerLoc(0, 1) = rnd(Y1 + MaxIslandDiameter \ 2, Y2 - MaxIslandDiameter \ 2)
 
                 Xhold = CornerLoc(0, 0)
                 Yhold = CornerLoc(0, 1)
@@ -698,38 +696,38 @@ Public Class RandomMap
     ''' </summary>
     Private Sub Fillmap(Optional ByVal LandHeight As Integer = 15)
         Dim cacheA, cacheB, cacheC, cacheD As Boolean
-        For Ydiff = 0 To 127
-            For Xhold = 0 To 127
-                If Land(Ydiff, Xhold) <> TempLandHeight Then
+        For X = 0 To 127
+            For Y = 0 To 127
+                If Land(X, Y) <> TempLandHeight Then
                     cacheA = False
                     cacheB = False
                     cacheC = False
                     cacheD = False
 
-                    For i = 0 To Ydiff
-                        If Land(i, Xhold) = TempLandHeight Then cacheA = True
+                    For i = 0 To X
+                        If Land(i, Y) = TempLandHeight Then cacheA = True
                     Next
 
-                    For i = 127 To Ydiff Step -1
-                        If Land(i, Xhold) = TempLandHeight Then cacheB = True
+                    For i = 127 To X Step -1
+                        If Land(i, Y) = TempLandHeight Then cacheB = True
                     Next
 
-                    For i = 0 To Xhold
-                        If Land(Ydiff, i) = TempLandHeight Then cacheC = True
+                    For i = 0 To Y
+                        If Land(X, i) = TempLandHeight Then cacheC = True
                     Next
 
-                    For i = 127 To Xhold Step -1
-                        If Land(Ydiff, i) = TempLandHeight Then cacheD = True
+                    For i = 127 To Y Step -1
+                        If Land(X, i) = TempLandHeight Then cacheD = True
                     Next
 
-                    If cacheA = True And cacheB = True And cacheC = True And cacheD = True Then Land(Ydiff, Xhold) = TempLandHeight
+                    If cacheA = True And cacheB = True And cacheC = True And cacheD = True Then Land(X, Y) = TempLandHeight
                 End If
             Next
         Next
         ' Only now do markers become real heights, so the fill above must finish first.
-        For Ydiff = 0 To 127
-            For Xhold = 0 To 127
-                If Land(Ydiff, Xhold) = TempLandHeight Then Land(Ydiff, Xhold) = LandHeight
+        For X = 0 To 127
+            For Y = 0 To 127
+                If Land(X, Y) = TempLandHeight Then Land(X, Y) = LandHeight
             Next
         Next
     End Sub
@@ -772,21 +770,21 @@ Public Class RandomMap
     ''' </summary>
     Private Sub Wildies(ByVal Percentage As Single, Optional ByVal X1 As Integer = 0, Optional ByVal Y1 As Integer = 0, Optional ByVal X2 As Integer = 127, Optional ByVal Y2 As Integer = 127)
         Dim i, j As Integer
-        Dim X, Y, Searcher As Byte
+        Dim X, Y, Swap As Byte
 
         If X1 > 127 Then X1 = 127
         If X1 < 0 Then X1 = 0
         If Y1 > 127 Then Y1 = 127
         If Y1 < 0 Then Y1 = 0
         If X1 > X2 Then
-            Searcher = X2
+            Swap = X2
             X2 = X1
-            X1 = Searcher
+            X1 = Swap
         End If
         If Y1 > Y2 Then
-            Searcher = Y2
+            Swap = Y2
             Y2 = Y1
-            Y1 = Searcher
+            Y1 = Swap
         End If
         LandAmount = 0
 
@@ -816,21 +814,21 @@ Public Class RandomMap
     End Sub
     Private Sub Trees(ByVal Percentage As Single, Optional ByVal X1 As Integer = 0, Optional ByVal Y1 As Integer = 0, Optional ByVal X2 As Integer = 127, Optional ByVal Y2 As Integer = 127)
         Dim i, j As Integer
-        Dim X, Y, Searcher As Byte
+        Dim X, Y, Swap As Byte
 
         If X1 > 127 Then X1 = 127
         If X1 < 0 Then X1 = 0
         If Y1 > 127 Then Y1 = 127
         If Y1 < 0 Then Y1 = 0
         If X1 > X2 Then
-            Searcher = X2
+            Swap = X2
             X2 = X1
-            X1 = Searcher
+            X1 = Swap
         End If
         If Y1 > Y2 Then
-            Searcher = Y2
+            Swap = Y2
             Y2 = Y1
-            Y1 = Searcher
+            Y1 = Swap
         End If
         LandAmount = 0
         For X = X1 To X2
@@ -882,10 +880,10 @@ Exit_Sub:
     ''' Chr(214).
     ''' </summary>
     Private Sub AddObject(ByVal X As Byte, ByVal Y As Byte, ByVal ObjectTemplate As String)
-        Dim Binder As Byte
+        Dim FlippedY As Byte
         ' Once the object limit has been hit, every later call returns at once.
         If NoObjects = True Then Exit Sub
-        Binder = 127 - Y
+        FlippedY = 127 - Y
         If LastObjectOffset / 55 > 2000 Then
             strError = "More than 2000 objects generated! "
             isError = True
@@ -894,9 +892,9 @@ Exit_Sub:
         ' The 1-based index of the record being written. Create_Head reads it to link records
         ' together.
         RecordObject = LastObjectOffset \ 55 + 1
-        Mid(map, 81988 + LastObjectOffset, 55) = ObjectTemplate
-        Mid(map, 81988 + LastObjectOffset + 4, 1) = Chr(X * 2)
-        Mid(map, 81988 + LastObjectOffset + 6, 1) = Chr(Binder * 2)
+        Mid(map, objstart + LastObjectOffset, 55) = ObjectTemplate
+        Mid(map, objstart + LastObjectOffset + 4, 1) = Chr(X * 2)
+        Mid(map, objstart + LastObjectOffset + 6, 1) = Chr(FlippedY * 2)
         LastObjectOffset += 55
 
     End Sub
@@ -1015,14 +1013,14 @@ Exit_Sub:
         UpdateProgress()
     End Sub
     ''' <summary>
-    ''' Writes three records per head: the head object, the spell record c2, then the record c.
-    ''' Chars 14-15 of c point at c2.
+    ''' Writes three records per head: the head object, the Discovery record that holds the spell,
+    ''' then the Trigger record. Chars 14-15 of Trigger point at Discovery.
     ''' </summary>
     Private Sub Create_Head(Optional ByVal Headtype As Integer = 1, Optional ByVal SORRange As Integer = 25, Optional ByVal Occurences As Integer = 5, Optional ByVal Count As Integer = 5, Optional ByVal Time As Integer = 10, Optional ByVal Spell As Integer = 16, Optional ByVal X1 As Integer = 10, Optional ByVal Y1 As Integer = 10, Optional ByVal X2 As Integer = 117, Optional ByVal Y2 As Integer = 117)
-        Dim c, c2 As String
+        Dim Trigger, Discovery As String
         Dim headplaced As Integer
         Dim X, Y As Byte
-        c = New String(Chr(0), 55)
+        Trigger = New String(Chr(0), 55)
         ' Type 2 maps to 3 and type 3 maps to 5, both with Count forced to 1. Any other type maps
         ' to 0.
         Select Case Headtype
@@ -1036,24 +1034,24 @@ Exit_Sub:
                 Headtype = 0
         End Select
 
-        Mid(c, 1, 1) = Chr(6)
-        Mid(c, 2, 1) = Chr(6)
-        Mid(c, 8, 1) = Chr(Headtype)
-        Mid(c, 9, 1) = Chr(1)
-        Mid(c, 11, 1) = Chr(Occurences)
-        Mid(c, 12, 1) = Chr(Count)
+        Mid(Trigger, 1, 1) = Chr(6)
+        Mid(Trigger, 2, 1) = Chr(6)
+        Mid(Trigger, 8, 1) = Chr(Headtype)
+        Mid(Trigger, 9, 1) = Chr(1)
+        Mid(Trigger, 11, 1) = Chr(Occurences)
+        Mid(Trigger, 12, 1) = Chr(Count)
         ' The Short overload of MKI writes 2 chars. Time 10 is stored as 30. CShort throws once
         ' Time * 3 exceeds 32767.
-        Mid(c, 34, 2) = MKI(CShort(Time * 3))
-        Mid(c, 38, 1) = Chr(1)
-        c2 = New String(Chr(0), 55)
-        Mid(c2, 1, 1) = Chr(2)
-        Mid(c2, 2, 1) = Chr(6)
-        Mid(c2, 3, 1) = Chr(255)
-        Mid(c2, 8, 1) = Chr(11)
-        Mid(c2, 9, 1) = Chr(Spell)
-        Mid(c2, 10, 1) = Chr(3)
-        Mid(c2, 11, 1) = Chr(1)
+        Mid(Trigger, 34, 2) = MKI(CShort(Time * 3))
+        Mid(Trigger, 38, 1) = Chr(1)
+        Discovery = New String(Chr(0), 55)
+        Mid(Discovery, 1, 1) = Chr(2)
+        Mid(Discovery, 2, 1) = Chr(6)
+        Mid(Discovery, 3, 1) = Chr(255)
+        Mid(Discovery, 8, 1) = Chr(11)
+        Mid(Discovery, 9, 1) = Chr(Spell)
+        Mid(Discovery, 10, 1) = Chr(3)
+        Mid(Discovery, 11, 1) = Chr(1)
         ' A failed try jumps to Tryagain, which sits just before Next. Exit For stops the loop, so
         ' headplaced reaches 1001 only when all 1000 tries fail.
         For headplaced = 1 To 1000
@@ -1063,11 +1061,11 @@ Exit_Sub:
             If CheckSORRange(X, Y, SORRange) = False Then GoTo Tryagain
             ' Char 9 of this record gets a random value from 0 to 7.
             AddObject(X, Y, Chr(9) & Chr(5) & Chr(255) & StrDup(5, Chr(0)) & Chr(rnd(0, 7)) & StrDup(46, Chr(0)))
-            AddObject(X, Y, c2)
-            ' This must follow AddObject(c2), so that RecordObject is the index of the spell
-            ' record.
-            Mid(c, 14, 2) = MKI(CShort(RecordObject))
-            AddObject(X, Y, c)
+            AddObject(X, Y, Discovery)
+            ' This must follow AddObject(Discovery), so that RecordObject is the index of the
+            ' spell record.
+            Mid(Trigger, 14, 2) = MKI(CShort(RecordObject))
+            AddObject(X, Y, Trigger)
             Exit For
 Tryagain:
         Next
@@ -1108,7 +1106,7 @@ Tryagain:
     ''' </summary>
     Public Function CalcStats() As MapStats
         Dim maxland As Integer
-        Dim ArrayI(8) As Integer
+        Dim Neighbours(8) As Integer
         Dim FinishedCheck As Boolean
         Dim i, j, K, G, X, Y As Integer
 
@@ -1132,38 +1130,38 @@ Tryagain:
                 If Land(i, j) > maxland Then maxland = Land(i, j)
             Next
         Next
-        Dim K1, K2, testX, testY As Integer
+        Dim S, N, E, W As Integer
         For K = 0 To 127
 
-            K1 = (K + 1) Mod 128
-            K2 = (K + 127) Mod 128
+            S = (K + 1) Mod 128
+            N = (K + 127) Mod 128
             UpdateProgress(1)
             For G = 0 To 127
-                testX = (G + 1) Mod 128
-                testY = (G + 127) Mod 128
+                E = (G + 1) Mod 128
+                W = (G + 127) Mod 128
                 If Land(G, K) > 0 Then
-                    ArrayI(1) = LandChecked(testX, K)
-                    ArrayI(2) = LandChecked(testY, K)
-                    ArrayI(3) = LandChecked(G, K2)
-                    ArrayI(4) = LandChecked(G, K1)
-                    ArrayI(5) = LandChecked(testY, K2)
-                    ArrayI(6) = LandChecked(testY, K1)
-                    ArrayI(7) = LandChecked(testX, K2)
-                    ArrayI(8) = LandChecked(testX, K1)
+                    Neighbours(1) = LandChecked(E, K)
+                    Neighbours(2) = LandChecked(W, K)
+                    Neighbours(3) = LandChecked(G, N)
+                    Neighbours(4) = LandChecked(G, S)
+                    Neighbours(5) = LandChecked(W, N)
+                    Neighbours(6) = LandChecked(W, S)
+                    Neighbours(7) = LandChecked(E, N)
+                    Neighbours(8) = LandChecked(E, S)
                     ' Every cell carrying one of the neighbour labels is relabelled to the
                     ' smallest of those labels and this cell's own label. Water neighbours give 0,
                     ' which the <> 0 test excludes.
                     IslandCount = LandChecked(G, K)
                     For J = 1 To 8
-                        If ArrayI(J) <> 0 Then
-                            If ArrayI(J) < IslandCount Then IslandCount = ArrayI(J)
+                        If Neighbours(J) <> 0 Then
+                            If Neighbours(J) < IslandCount Then IslandCount = Neighbours(J)
                         End If
                     Next
                     For Y = 0 To 127
                         For X = 0 To 127
                             If LandChecked(X, Y) <> 0 And LandChecked(X, Y) <> IslandCount Then
                                 For J = 1 To 8
-                                    If LandChecked(X, Y) = ArrayI(J) Then
+                                    If LandChecked(X, Y) = Neighbours(J) Then
                                         LandChecked(X, Y) = IslandCount
                                         Exit For
                                     End If
