@@ -139,14 +139,14 @@ Module rmgRMSEdit
                         If rms.Commands(a).CommandType <> 9 And rms.Commands(a).CommandType <> 10 Then
                             txt = txt & "RND(" & CInt(rms.Commands(a).FromParameters(b)) & "-" & CInt(rms.Commands(a).ToParameters(b)) & ")"
                         Else
-                            Dim A1, A2 As Byte()
+                            Dim LowBytes, HighBytes As Byte()
 
-                            A1 = BitConverter.GetBytes(rms.Commands(a).FromParameters(0))
-                            A2 = BitConverter.GetBytes(rms.Commands(a).FromParameters(1))
+                            LowBytes = BitConverter.GetBytes(rms.Commands(a).FromParameters(0))
+                            HighBytes = BitConverter.GetBytes(rms.Commands(a).FromParameters(1))
 
                             ' From(1) is the high word and From(0) the low word, so From(0)=1 and
                             ' From(1)=2 give 131073.
-                            txt = txt & BytesToInt(A2(1), A2(0), A1(1), A1(0))
+                            txt = txt & BytesToInt(HighBytes(1), HighBytes(0), LowBytes(1), LowBytes(0))
                         End If
 
                     End If
@@ -168,16 +168,13 @@ Module rmgRMSEdit
         On Error Resume Next
 
         Dim inArr(3) As Byte
-        Dim retArr() As Byte
 
         inArr(0) = Byte4
         inArr(1) = Byte3
         inArr(2) = Byte2
         inArr(3) = Byte1
 
-        retArr = inArr
-
-        Return BitConverter.ToInt32(retArr, 0)
+        Return BitConverter.ToInt32(inArr, 0)
 
     End Function
 
@@ -443,7 +440,6 @@ Module rmgRMSEdit
                         ScriptErr = True
                         RndError = True
                     Else
-                        Parm(Noparms, 0) = Replace(Parm(Noparms, 0), ")", "")
                         Parm(Noparms, 0) = Replace(Parm(Noparms, 0), ")", "")
                         j = InStr(1, Parm(Noparms, 0), "-")
 
