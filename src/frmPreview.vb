@@ -44,7 +44,7 @@ Public Class frmPreview
         tStart = Now
 
         ' Create the random map
-        RMGen.GenerateMap(strDAT, strHDR, rmgRMSEdit.CompiledRMS, cmbPlayers.SelectedIndex, CInt(intSeed), lblError, chkStats.Checked)
+        RMGen.GenerateMap(strDAT, strHDR, rmgRMSEdit.CompiledRMS, cmbPlayers.SelectedIndex, intSeed, lblError, chkStats.Checked)
 
         tStop = Now
         txtStats.Text &= vbNewLine + vbNewLine + "Time Taken : " + ElapsedTime(tStart, tStop) + " second(s)"
@@ -59,20 +59,20 @@ Public Class frmPreview
 
     Public Function ElapsedTime(ByVal tStart, ByVal tStop) As String
         Try
-            Dim strTempStart As Integer = Hour(tStart) * 3600 + Minute(tStart) * 60 + Second(tStart)
-            Dim strTempStop As Integer = Hour(tStop) * 3600 + Minute(tStop) * 60 + Second(tStop)
-            Dim strTotal As Integer = 0
+            Dim StartSeconds As Integer = Hour(tStart) * 3600 + Minute(tStart) * 60 + Second(tStart)
+            Dim StopSeconds As Integer = Hour(tStop) * 3600 + Minute(tStop) * 60 + Second(tStop)
+            Dim TotalSeconds As Integer = 0
 
             ' A stop time earlier than the start time means midnight passed. For example, 23:59:50
             ' to 00:00:05 gives 5 - 86390 + 86400 = 15 seconds. Only whole seconds are counted,
             ' and runs longer than a day are not.
-            If strTempStop < strTempStart Then
-                strTotal += 86400
+            If StopSeconds < StartSeconds Then
+                TotalSeconds += 86400
             End If
 
-            strTotal += strTempStop - strTempStart
+            TotalSeconds += StopSeconds - StartSeconds
 
-            Return strTotal
+            Return TotalSeconds
         Catch ex As Exception
             Return 0
         End Try
